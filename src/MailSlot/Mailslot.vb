@@ -2,8 +2,6 @@ Imports Redemption
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-Namespace MailSlot
-
 ''' <summary>
 ''' Wraps one end of a Windows mailslot. An instance either reads or writes, fixed at construction.
 ''' </summary>
@@ -152,4 +150,3 @@ Public Class Mailslot
 
 
 End Class
-End Namespace
