@@ -4,7 +4,7 @@
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 frontend="$root/stubs/FrontEnd/bin/Debug/net48/FrontEnd.exe"
-for built in "$root/build/libkernel32.so" "$frontend" "$root/src/bin/Debug/net48/DorvaLia.exe"; do
+for built in "$root/build/libkernel32.so" "$root/build/DorvaLia64.dll" "$frontend" "$root/src/bin/Debug/net48/DorvaLia.exe"; do
   [ -f "$built" ] || { "$root/build.sh" >&2; break; }
 done
 run=(env LD_PRELOAD="$root/build/libkernel32.so" LD_LIBRARY_PATH="$root/build"

@@ -26,7 +26,7 @@ Partial Public NotInheritable Class RedemptionLoader
     ''' </summary>
     <ComImport(), Guid("00000001-0000-0000-C000-000000000046"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown), ComVisible(False)> _
     Private Interface IClassFactory
-        Sub CreateInstance(<MarshalAs(UnmanagedType.Interface)> ByVal pUnkOuter As Object, ByRef refiid As Guid, <MarshalAs(UnmanagedType.Interface)> ByRef ppunk As Object)
+        Sub CreateInstance(<MarshalAs(UnmanagedType.Interface)> ByVal pUnkOuter As Object, ByRef refiid As Guid, <MarshalAs(UnmanagedType.Interface), Out()> ByRef ppunk As Object)
         Sub LockServer(ByVal fLock As Boolean)
     End Interface
 
