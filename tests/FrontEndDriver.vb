@@ -56,6 +56,24 @@ Public NotInheritable Class FrontEndDriver
         _dataAnswers = Connected(Constants.MAILSLOT_INBOUND_DATA_IO, Mailslot.MailSlotMode.Write)
     End Sub
 
+    ''' <summary>
+    ''' A driver whose program has made its session and logged it on.
+    ''' </summary>
+    Public Shared Function LoggedOn(Optional ByVal config As String = Nothing) As FrontEndDriver
+        Dim driver As New FrontEndDriver(config)
+        Assert.Equal("1|", driver.Command("LOGINTOOUTLOOK"))
+        Return driver
+    End Function
+
+    ''' <summary>
+    ''' The default store's Inbox on disk.
+    ''' </summary>
+    Public ReadOnly Property Inbox As String
+        Get
+            Return Path.Combine(Folder, "profile", "Personal Folders", "Inbox")
+        End Get
+    End Property
+
     Private Shared Function StartProgramThread() As BlockingCollection(Of Action)
         Dim queue As New BlockingCollection(Of Action)()
         Dim thread As New Thread(Sub()

@@ -2,16 +2,6 @@ Imports System.IO
 
 Public Class SessionTests
 
-    Private Shared Function LoggedOn() As FrontEndDriver
-        Dim driver As New FrontEndDriver()
-        Assert.Equal("1|", driver.Command("LOGINTOOUTLOOK"))
-        Return driver
-    End Function
-
-    Private Shared Function Inbox(ByVal driver As FrontEndDriver) As String
-        Return Path.Combine(driver.Folder, "profile", "Personal Folders", "Inbox")
-    End Function
-
     <Fact>
     Public Sub StartOutlookThenLoginOnlyLogsOn()
         Using driver As New FrontEndDriver()
@@ -30,14 +20,14 @@ Public Class SessionTests
 
     <Fact>
     Public Sub LoginToOutlookMakesAndLogsOnTheSession()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|1", driver.Command("GETVALUE:Stores.Count"))
         End Using
     End Sub
 
     <Fact>
     Public Sub LogoffOutlookAcknowledgesAndEndsTheProgram()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|", driver.Command("LOGOFFOUTLOOK"))
             Assert.True(driver.Ended())
         End Using
@@ -45,8 +35,8 @@ Public Class SessionTests
 
     <Fact>
     Public Sub GetValueAnswersEachQuery()
-        Using driver = LoggedOn()
-            File.WriteAllText(Path.Combine(Inbox(driver), "A1.msg"), "Subject: One")
+        Using driver = FrontEndDriver.LoggedOn()
+            File.WriteAllText(Path.Combine(driver.Inbox, "A1.msg"), "Subject: One")
             Assert.Equal("1|", driver.Command("SETROOTFOLDER:1"))
             Assert.Equal("1|", driver.Command("SETFOLDER:Inbox"))
             Assert.Equal("1|2", driver.Command("GETVALUE:Stores.StoreKind|1"))
@@ -62,7 +52,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub SetRootFolderTakesAStoreThatIsThere()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|", driver.Command("SETROOTFOLDER:1"))
             Assert.Equal("0|", driver.Command("SETROOTFOLDER:2"))
         End Using
@@ -70,7 +60,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub SetFolderTakesAFolderThatIsThere()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|", driver.Command("SETFOLDER:\\Personal Folders\Inbox"))
             Assert.Equal("1|", driver.Command("SETDEFAULTFOLDER:Sent Items"))
             Assert.Equal("0|", driver.Command("SETFOLDER:\\Personal Folders\Outbox"))
@@ -80,22 +70,22 @@ Public Class SessionTests
 
     <Fact>
     Public Sub AddFolderAddsASubfolderOnce()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|", driver.Command("SETFOLDER:Inbox"))
             Assert.Equal("1|", driver.Command("ADDFOLDER:Archive"))
-            Assert.True(Directory.Exists(Path.Combine(Inbox(driver), "Archive")))
+            Assert.True(Directory.Exists(Path.Combine(driver.Inbox, "Archive")))
             Assert.Equal("0|", driver.Command("ADDFOLDER:Archive"))
         End Using
     End Sub
 
     <Fact>
     Public Sub AddFolderItemImportsASentItem()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Dim itemFile As String = Path.Combine(driver.Folder, "note.txt")
             File.WriteAllText(itemFile, "Subject: Imported" & vbLf & "SentOn: 2026-10-01T08:00:00" & vbLf)
             Assert.Equal("1|", driver.Command("SETFOLDER:Inbox"))
             Assert.Equal("1|", driver.Command("ADDFOLDERITEM:" & itemFile))
-            Dim saved As String = Directory.GetFiles(Inbox(driver), "*.msg").Single()
+            Dim saved As String = Directory.GetFiles(driver.Inbox, "*.msg").Single()
             Assert.Matches("^[0-9A-F]{32}\.msg$", Path.GetFileName(saved))
             Assert.Equal({"Sent: True", "Subject: Imported", "SentOn: 2026-10-01T08:00:00"}, File.ReadAllLines(saved))
             Assert.Equal("0|", driver.Command("ADDFOLDERITEM:" & Path.Combine(driver.Folder, "missing.txt")))
@@ -104,8 +94,8 @@ Public Class SessionTests
 
     <Fact>
     Public Sub WalkSubFoldersSendsEveryFolderUnderTheRoot()
-        Using driver = LoggedOn()
-            File.WriteAllText(Path.Combine(Inbox(driver), "A1.msg"), "Subject: One")
+        Using driver = FrontEndDriver.LoggedOn()
+            File.WriteAllText(Path.Combine(driver.Inbox, "A1.msg"), "Subject: One")
             Assert.Equal("1|", driver.Command("SETROOTFOLDER:1"))
             Assert.Equal("1|", driver.Command("SETFOLDER:Inbox"))
             Assert.Equal("1|", driver.Command("ADDFOLDER:Archive"))
@@ -129,7 +119,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub AddPstStoreAddsAStoreWithTheDefaultFolders()
-        Using driver = LoggedOn()
+        Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|", driver.Command("ADDPSTSTORE:Archive 2026"))
             Assert.Equal("1|2", driver.Command("GETVALUE:Stores.Count"))
             Dim store As String = Path.Combine(driver.Folder, "profile", "Archive2026")

@@ -90,7 +90,7 @@ Namespace DataModel
 
         Public Property SentOn() As String
             Get
-                Return _modified
+                Return _sentOn
             End Get
             Set(ByVal Value As String)
                 _sentOn = Value
