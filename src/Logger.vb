@@ -37,7 +37,7 @@ Public Class Logger
         End If
     End Sub
     Public Shared Sub WriteToDiagnosticFile(ByVal exception As System.Exception)
-        Logger.WriteToDiagnosticFile(String.Format("Exception:" & vbCrLf & "{0}" & vbCrLf & "Source:" & vbCrLf & "{1}ex.Message" & vbCrLf & "Stack Trace:" & vbCrLf & "{2}", _
+        Logger.WriteToDiagnosticFile(String.Format("Exception:" & vbCrLf & "{0}" & vbCrLf & "Source:" & vbCrLf & "{1}" & vbCrLf & "Stack Trace:" & vbCrLf & "{2}", _
                                                    exception.Message, exception.Source, exception.StackTrace))
     End Sub
 End Class

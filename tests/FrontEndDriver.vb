@@ -52,6 +52,7 @@ Public NotInheritable Class FrontEndDriver
                      End Sub)
         Assert.True(created.Wait(TimeSpan.FromSeconds(30)), "FrmDorvaLia was not created")
         FirstMessage = Reply()
+        Assert.True(SpinWait.SpinUntil(Function() Form.IsHandleCreated, 10000), "FrmDorvaLia was not shown")
         _commands = Connected(Constants.MAILSLOT_INBOUND_COMMANDS, Mailslot.MailSlotMode.Write)
         _dataAnswers = Connected(Constants.MAILSLOT_INBOUND_DATA_IO, Mailslot.MailSlotMode.Write)
     End Sub
@@ -128,6 +129,20 @@ Public NotInheritable Class FrontEndDriver
         Send(text)
         Return Reply()
     End Function
+
+    ''' <summary>
+    ''' The text of one of the form's controls, read on the form's thread.
+    ''' </summary>
+    Public Function ControlText(ByVal name As String) As String
+        Return CStr(Form.Invoke(New Func(Of String)(Function() Form.Controls.Find(name, True)(0).Text)))
+    End Function
+
+    ''' <summary>
+    ''' Clicks one of the form's buttons on the form's thread.
+    ''' </summary>
+    Public Sub Click(ByVal name As String)
+        Form.Invoke(New Action(Sub() CType(Form.Controls.Find(name, True)(0), Button).PerformClick()))
+    End Sub
 
     ''' <summary>
     ''' True when the program has ended within the given seconds.

@@ -74,15 +74,21 @@ Public Class RDOSessionClass
 
     ''' <summary>
     ''' A profile without stores.txt gets the store "Personal Folders" with the default folders.
+    ''' A profile that cannot be made fails the logon, as MAPI does.
     ''' </summary>
     Public Sub Logon() Implements IRDOSession.Logon
         Dim profile As String = Path.GetFullPath(If(Environment.GetEnvironmentVariable("RDO_PROFILE"), "profile"))
-        If Not File.Exists(Path.Combine(profile, RDOStores.ListFileName)) Then
-            For Each folder In DefaultFolderNames
-                RDOFolders.Create(Path.Combine(profile, "Personal Folders", folder.Value), folder.Key)
-            Next
-            File.WriteAllText(Path.Combine(profile, RDOStores.ListFileName), "Personal Folders|Personal Folders" & vbLf)
-        End If
+        Try
+            If Not File.Exists(Path.Combine(profile, RDOStores.ListFileName)) Then
+                For Each folder In DefaultFolderNames
+                    RDOFolders.Create(Path.Combine(profile, "Personal Folders", folder.Value), folder.Key)
+                Next
+                File.WriteAllText(Path.Combine(profile, RDOStores.ListFileName), "Personal Folders|Personal Folders" & vbLf)
+            End If
+        Catch ex As IOException
+            ' Mono gives some IOExceptions a positive HResult, which COM would take for success.
+            Throw New COMException(ex.Message, &H80040111)
+        End Try
         _profile = profile
     End Sub
 
