@@ -8,5 +8,5 @@ for built in "$root/build/libkernel32.so" "$root/build/DorvaLia64.dll" "$fronten
   [ -f "$built" ] || { "$root/build.sh" >&2; break; }
 done
 run=(env LD_PRELOAD="$root/build/libkernel32.so" LD_LIBRARY_PATH="$root/build"
-     mono "$frontend" mono "$root/src/bin/Debug/net48/DorvaLia.exe")
+     mono "$frontend" mono --debug "$root/src/bin/Debug/net48/DorvaLia.exe")
 if [ -z "${DISPLAY:-}" ]; then exec xvfb-run -a "${run[@]}"; else exec "${run[@]}"; fi
