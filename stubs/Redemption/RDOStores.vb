@@ -50,7 +50,7 @@ Public Class RDOStores
     Public Function AddPSTStore(ByVal path As String, ByVal type As rdoStoreType, ByVal displayName As String) As RDOPstStore
         Directory.CreateDirectory(path)
         File.AppendAllText(IO.Path.Combine(_profile, ListFileName), displayName & "|" & path & vbLf)
-        Dim store As New RDOPstStore(displayName, IO.Path.GetFullPath(path))
+        Dim store As New RDOPstStore(displayName, path)
         _stores.Add(store)
         Return store
     End Function
