@@ -25,8 +25,7 @@ Public NotInheritable Class FrontEndDriver
     Private ReadOnly _dataAnswers As Mailslot
 
     Public Sub New(Optional ByVal config As String = Nothing)
-        Folder = Path.Combine(Path.GetTempPath(), "dorvalia-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
+        Folder = NewFolder()
         Environment.CurrentDirectory = Folder
         If config IsNot Nothing Then
             File.WriteAllText("config.txt", config)
@@ -74,6 +73,13 @@ Public NotInheritable Class FrontEndDriver
             Return Path.Combine(Folder, "profile", "Personal Folders", "Inbox")
         End Get
     End Property
+
+    ''' <summary>
+    ''' A new empty folder under the temp folder.
+    ''' </summary>
+    Public Shared Function NewFolder() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dorvalia-" & Guid.NewGuid().ToString("N"))).FullName
+    End Function
 
     Private Shared Function StartProgramThread() As BlockingCollection(Of Action)
         Dim queue As New BlockingCollection(Of Action)()

@@ -60,7 +60,7 @@ Public Class WindowTests
     Public Sub UnhandledExceptionIsLoggedThroughMyApplication()
         ' Without the Win32 stand-in the form cannot open its mailslots, and the exception leaves
         ' My.Application's Run.
-        Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dorvalia-" & Guid.NewGuid().ToString("N"))).FullName
+        Dim folder As String = FrontEndDriver.NewFolder()
         File.WriteAllText(Path.Combine(folder, "config.txt"), Diagnostic)
         Dim start As New ProcessStartInfo("mono", """" & GetType(UI.FrmDorvaLia).Assembly.Location & """") With {
             .UseShellExecute = False, .WorkingDirectory = folder, .RedirectStandardOutput = True, .RedirectStandardError = True}
