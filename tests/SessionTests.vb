@@ -55,6 +55,8 @@ Public Class SessionTests
         Using driver = FrontEndDriver.LoggedOn()
             Assert.Equal("1|", driver.Command("SETROOTFOLDER:1"))
             Assert.Equal("0|", driver.Command("SETROOTFOLDER:2"))
+            ' A command whose handler throws, here on a malformed number, is answered too.
+            Assert.Equal("0|", driver.Command("SETROOTFOLDER:first"))
         End Using
     End Sub
 

@@ -123,6 +123,7 @@ Public Class FrmDorvaLia
             Catch ex As Exception
                 If (_readEnabled) Then
                     Call Logger.WriteToDiagnosticFile(ex)
+                    Call SendAck(False)
                 End If
             End Try
 
