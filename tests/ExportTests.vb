@@ -5,14 +5,14 @@ Public Class ExportTests
     Private Shared ReadOnly Z As Char = Chr(0)
 
     ''' <summary>
-    ''' A logged-on driver whose current folder, the Inbox, holds a sent message, an unsent one, a
-    ''' contact and a message last changed before the backup time.
+    ''' A logged-on driver whose current folder, the Inbox, holds a sent message, an unsent one
+    ''' without a sender, a contact and a message last changed before the backup time.
     ''' </summary>
     Private Shared Function WithItems() As FrontEndDriver
         Dim driver = FrontEndDriver.LoggedOn()
         AddItem(driver, "A1", #3/1/2026 10:00:00 AM#, "Subject: Quarterly report", "SenderName: Ann Lee",
                 "SenderEmailAddress: ann@example.com", "To: Bob Smith", "SentOn: 2026-11-02T09:30:00", "Attachments: report.pdf")
-        AddItem(driver, "A2", #3/2/2026 11:00:00 AM#, "Subject: Lunch", "SenderName: Carl")
+        AddItem(driver, "A2", #3/2/2026 11:00:00 AM#, "Subject: Lunch")
         AddItem(driver, "C1", #3/3/2026 12:00:00 PM#, "MessageClass: IPM.Contact", "Subject: Dora Diaz",
                 "BusinessTelephoneNumber: 555-0100", "MobileTelephoneNumber: 555-0199")
         AddItem(driver, "OLD", #1/1/2020#, "Subject: Old")

@@ -235,7 +235,7 @@ Namespace DataModel
                         ' Car: " followed by the number.
                         m.Subject = busPhone & carPhone & faxPhone & homePhone & mobilePhone
 
-                        m.SenderName = IIf(contactItem.Sender.Name Is Nothing, "", contactItem.Sender.Name)
+                        m.SenderName = IIf(contactItem.Sender?.Name Is Nothing, "", contactItem.Sender?.Name)
 
                         ' A Date equals Nothing only at Date.MinValue, which gives an empty
                         ' string. IIf evaluates both branches, so TTOC runs either way.
@@ -259,8 +259,8 @@ Namespace DataModel
                         ' Null texts are stored as empty strings.
                         m.Subject = IIf(item.Subject Is Nothing, "", item.Subject)
 
-                        m.SenderName = IIf(item.Sender.Name Is Nothing, "", item.Sender.Name)
-                        m.SenderAddress = IIf(item.Sender.Address Is Nothing, "", item.Sender.Address)
+                        m.SenderName = IIf(item.Sender?.Name Is Nothing, "", item.Sender?.Name)
+                        m.SenderAddress = IIf(item.Sender?.Address Is Nothing, "", item.Sender?.Address)
 
                         m.SentTo = IIf(item.To Is Nothing, "", item.To)
                         m.SentOn = IIf(item.SentOn = Nothing, "", FoxPro.TTOC(item.SentOn))

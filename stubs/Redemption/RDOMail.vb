@@ -132,8 +132,14 @@ Public Class RDOMail
         End Get
     End Property
 
+    ''' <summary>
+    ''' Nothing for an item with neither SenderName nor SenderEmailAddress, such as a contact.
+    ''' </summary>
     Public ReadOnly Property Sender As RDOAddressEntry
         Get
+            If Field("SenderName") Is Nothing AndAlso Field("SenderEmailAddress") Is Nothing Then
+                Return Nothing
+            End If
             Return New RDOAddressEntry(Field("SenderName"), Field("SenderEmailAddress"))
         End Get
     End Property
