@@ -120,10 +120,13 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub AddPstStoreAddsAStoreWithTheDefaultFolders()
+    Public Sub AddPstStoreAddsAStoreWithTheDefaultFoldersOnce()
         Using driver = FrontEndDriver.LoggedOn()
+            ' A server mailbox beside the PST store.
+            File.AppendAllText(Path.Combine(driver.Folder, "profile", "stores.txt"), "Mailbox - Ann|Mailbox|3" & vbLf)
             Assert.Equal("1|", driver.Command("ADDPSTSTORE:Archive 2026"))
-            Assert.Equal("1|2", driver.Command("GETVALUE:Stores.Count"))
+            Assert.Equal("1|", driver.Command("ADDPSTSTORE:Archive 2026"))
+            Assert.Equal("1|3", driver.Command("GETVALUE:Stores.Count"))
             Dim store As String = Path.Combine(driver.Folder, "profile", "Archive2026")
             Assert.Equal({"Calendar", "Contacts", "Drafts", "Inbox", "Journal", "Notes", "Sent Items", "Tasks"},
                          Directory.GetDirectories(store).Select(Function(d) Path.GetFileName(d)).OrderBy(Function(n) n))

@@ -635,8 +635,8 @@ Public Class FrmDorvaLia
         Dim strPstPath As String = ""
         Dim fStorePresent As Boolean = False
         Dim path As String
-        Dim store As RDOPstStore
-        Dim newStore As RDOPstStore
+        Dim store As RDOStore
+        Dim newStore As RDOStore
 
 
         strSentItemsFolder = "Sent Items"
@@ -652,7 +652,7 @@ Public Class FrmDorvaLia
             Call Me.UpdateActivityTime()
             If store.StoreKind = 1 Or store.StoreKind = 2 Then
                 If store.Name.ToUpper() = "PERSONAL FOLDERS" Then
-                    strPstPath = store.PstPath
+                    strPstPath = CType(store, RDOPstStore).PstPath
                     strSentItemsFolder = store.GetDefaultFolder(rdoDefaultFolders.olFolderSentMail).Name
                     strInboxFolder = store.GetDefaultFolder(rdoDefaultFolders.olFolderInbox).Name
                     strCalendarFolder = store.GetDefaultFolder(rdoDefaultFolders.olFolderCalendar).Name
@@ -675,6 +675,8 @@ Public Class FrmDorvaLia
             Else
                 strPstPath = IO.Path.GetDirectoryName(strPstPath)
             End If
+        Else
+            Return True
         End If
 
         path = IO.Path.Combine(strPstPath, displayNameWithOutSpaces)

@@ -1,5 +1,6 @@
 ' Stand-in for Redemption's stores: stores.txt in the profile folder lists one store a line,
-' "display name|folder", and each store is a folder on disk (see README).
+' "display name|folder", and each store is a folder on disk. A third field, the StoreKind, makes a
+' store that is no PST, such as a server mailbox (see README).
 Imports System.IO
 Imports System.Runtime.InteropServices
 
@@ -9,7 +10,7 @@ Public Class RDOStores
     Friend Const ListFileName As String = "stores.txt"
 
     Private ReadOnly _profile As String
-    Private ReadOnly _stores As New List(Of RDOPstStore)
+    Private ReadOnly _stores As New List(Of RDOStore)
 
     Friend Sub New(ByVal profile As String)
         _profile = profile
@@ -17,6 +18,8 @@ Public Class RDOStores
             Dim parts As String() = line.Split("|"c)
             If parts.Length = 2 Then
                 _stores.Add(New RDOPstStore(parts(0), Path.Combine(profile, parts(1))))
+            ElseIf parts.Length = 3 Then
+                _stores.Add(New RDOStore(parts(0), Path.Combine(profile, parts(1)), CInt(parts(2))))
             End If
         Next
     End Sub
@@ -28,16 +31,16 @@ Public Class RDOStores
     End Property
 
     ''' <summary>
-    ''' Counts from 1.
+    ''' Counts from 1. An RDOStore, or an RDOPstStore for a PST.
     ''' </summary>
-    Default Public ReadOnly Property Item(ByVal index As Integer) As RDOPstStore
+    Default Public ReadOnly Property Item(ByVal index As Integer) As Object
         Get
             Return _stores(index - 1)
         End Get
     End Property
 
-    Friend Function ByName(ByVal name As String) As RDOPstStore
-        Dim store As RDOPstStore = _stores.FirstOrDefault(Function(s) String.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase))
+    Friend Function ByName(ByVal name As String) As RDOStore
+        Dim store As RDOStore = _stores.FirstOrDefault(Function(s) String.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase))
         If store Is Nothing Then
             Throw New COMException(String.Format("There is no store named '{0}'.", name), &H8004010F)
         End If
@@ -61,28 +64,21 @@ Public Class RDOStores
 
 End Class
 
-Public Class RDOPstStore
+Public Class RDOStore
 
     Public ReadOnly Property Name As String
-    Public ReadOnly Property PstPath As String
-
-    Friend Sub New(ByVal name As String, ByVal folder As String)
-        Me.Name = name
-        PstPath = Path.GetFullPath(folder)
-    End Sub
-
-    ''' <summary>
-    ''' 2, a Unicode PST, for every store.
-    ''' </summary>
     Public ReadOnly Property StoreKind As Integer
-        Get
-            Return 2
-        End Get
-    End Property
+    Protected ReadOnly Folder As String
+
+    Friend Sub New(ByVal name As String, ByVal folder As String, ByVal kind As Integer)
+        Me.Name = name
+        Me.Folder = Path.GetFullPath(folder)
+        StoreKind = kind
+    End Sub
 
     Public ReadOnly Property IPMRootFolder As RDOFolder2
         Get
-            Return New RDOFolder2(PstPath, "\\" & Name)
+            Return New RDOFolder2(Folder, "\\" & Name)
         End Get
     End Property
 
@@ -94,5 +90,23 @@ Public Class RDOPstStore
         Next
         Throw New COMException(String.Format("Store '{0}' has no default folder {1}.", Name, folderType), &H8004010F)
     End Function
+
+End Class
+
+''' <summary>
+''' A PST store, StoreKind 2 (a Unicode PST); its PstPath is its folder.
+''' </summary>
+Public Class RDOPstStore
+    Inherits RDOStore
+
+    Friend Sub New(ByVal name As String, ByVal folder As String)
+        MyBase.New(name, folder, 2)
+    End Sub
+
+    Public ReadOnly Property PstPath As String
+        Get
+            Return Folder
+        End Get
+    End Property
 
 End Class
