@@ -94,6 +94,21 @@ Public Class SessionTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Runs WALKSUBFOLDERS and returns its WSFCNT records.
+    ''' </summary>
+    Private Shared Function Walk(ByVal driver As FrontEndDriver) As List(Of String)
+        Assert.Equal("WSF|", driver.Command("WALKSUBFOLDERS:"))
+        Dim records As New List(Of String)
+        Dim message As String = driver.Reply()
+        While message IsNot Nothing AndAlso message <> "WSFEND|"
+            records.Add(message)
+            message = driver.Reply()
+        End While
+        Assert.Equal("WSFEND|", message)
+        Return records
+    End Function
+
     <Fact>
     Public Sub WalkSubFoldersSendsEveryFolderUnderTheRoot()
         Using driver = FrontEndDriver.LoggedOn()
@@ -101,19 +116,15 @@ Public Class SessionTests
             Assert.Equal("1|", driver.Command("SETROOTFOLDER:1"))
             Assert.Equal("1|", driver.Command("SETFOLDER:Inbox"))
             Assert.Equal("1|", driver.Command("ADDFOLDER:Archive"))
-            Assert.Equal("1|", driver.Command("SETEXCLSTR:Inbox,"))
             Assert.Equal("1|", driver.Command("SETCBASENAME:Backup"))
-            Assert.Equal("WSF|", driver.Command("WALKSUBFOLDERS:"))
-            Dim records As New List(Of String)
-            Dim message As String = driver.Reply()
-            While message IsNot Nothing AndAlso message <> "WSFEND|"
-                records.Add(message)
-                message = driver.Reply()
-            End While
-            Assert.Equal("WSFEND|", message)
-            Assert.Equal(10, records.Count)
             Dim z As Char = Chr(0)
-            Assert.Contains("WSFCNT|" & z & "Backup\\Personal Folders\Calendar" & z & "1" & z & "5C5C506572736F6E616C20466F6C646572735C43616C656E646172" & z & ".T." & z & "0" & z, records)
+            ' Without an exclusion string no folder is named in it.
+            Assert.All(Walk(driver), Sub(r) Assert.Contains(z & ".T." & z, r))
+            Assert.Equal("1|", driver.Command("SETEXCLSTR:Inbox,Calendar,"))
+            Dim records As List(Of String) = Walk(driver)
+            Assert.Equal(10, records.Count)
+            Assert.Contains("WSFCNT|" & z & "Backup\\Personal Folders\Calendar" & z & "1" & z & "5C5C506572736F6E616C20466F6C646572735C43616C656E646172" & z & ".F." & z & "0" & z, records)
+            Assert.Contains("WSFCNT|" & z & "Backup\\Personal Folders\Drafts" & z & "0" & z & "5C5C506572736F6E616C20466F6C646572735C447261667473" & z & ".T." & z & "0" & z, records)
             Assert.Contains("WSFCNT|" & z & "Backup\\Personal Folders\Inbox" & z & "0" & z & "5C5C506572736F6E616C20466F6C646572735C496E626F78" & z & ".F." & z & "1" & z, records)
             Assert.Contains(records, Function(r) r.StartsWith("WSFCNT|" & z & "Backup\\Personal Folders\Inbox\Archive" & z))
         End Using

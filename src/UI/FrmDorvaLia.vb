@@ -468,7 +468,7 @@ Public Class FrmDorvaLia
             fullPath = _baseName + subFolder.FolderPath
             shortPath = subFolder.FolderPath
             fExclude = False
-            If Not ((subFolder.Name + ",").Contains(_excelString)) Then
+            If Not (If(_excelString, "").Contains(subFolder.Name + ",")) Then
                 fExclude = True
                 If _numInExcelStringArray > 0 Then
                     For intCount = 0 To (_numInExcelStringArray - 1)
