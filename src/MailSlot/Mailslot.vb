@@ -109,7 +109,7 @@ Public Class Mailslot
     End Function
 
     ''' <summary>
-    ''' Returns one waiting message, or an empty string when none is waiting.
+    ''' Returns one waiting message, or an empty string when none is waiting or it cannot be read.
     ''' </summary>
     Public Function ReadSlot() As String
         Dim numBytes As Int32 = 0
@@ -136,6 +136,7 @@ Public Class Mailslot
             Catch ex As Exception
                 Logger.WriteToDiagnosticFile(ex.Message)
                 Application.Exit()
+                Return String.Empty
             Finally
                 h.Free()
             End Try

@@ -529,6 +529,7 @@ Public Class FrmDorvaLia
 
                 Dim _responseArray As String() = Nothing
                 Dim response As String = Me.ReadDataResponse()
+                If response Is Nothing Then Exit While
 
                 _responseArray = response.Split("|"c)
 
@@ -557,6 +558,7 @@ Public Class FrmDorvaLia
                     command = "TESTUPDTEMPOLBACKUP|" & Chr(0) & Message
                     Call SendDataMessage(command)
                     response = Me.ReadDataResponse()
+                    If response Is Nothing Then Exit While
                     _responseArray = response.Split("|"c)
                     _command = Nothing
 
