@@ -44,6 +44,9 @@ Public NotInheritable Class FrontEndDriver
                          Try
                              Form = New UI.FrmDorvaLia()
                              created.Set()
+                             ' Drops the quit message that the last program's Application.Exit may have left in
+                             ' this thread's queue after its loop had already ended.
+                             Application.DoEvents()
                              Application.Run(Form)
                          Finally
                              _ended.Set()
