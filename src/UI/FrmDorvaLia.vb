@@ -10,7 +10,7 @@ Public Class FrmDorvaLia
     Private _outboundCommandAcksMailSlot As Mailslot
     Private _inboundDataMailSlot As Mailslot
     Private _outboundDataMailSlot As Mailslot
-    Private _excelString As String
+    Private _exclusionString As String
     Private _baseName As String
 
     Private _diagnosticFileName As String
@@ -19,8 +19,8 @@ Public Class FrmDorvaLia
 
     Private _slotRet As Object
     Private _outlookSession As Redemption.IRDOSession
-    Private _excelStringArray() As String = New String(1) {}
-    Private _numInExcelStringArray As Integer = 0
+    Private _exclusionStringArray() As String = New String(1) {}
+    Private _numInExclusionStringArray As Integer = 0
     Private _lastActivityTime As Date
     Private _logTrafficToTextBoxes As Boolean = True
     Private _readEnabled As Boolean = False
@@ -162,7 +162,7 @@ Public Class FrmDorvaLia
                 Me.CleanUp()
                 Application.Exit()
             ElseIf receivedData.StartsWith(Constants.COMMAND_SETEXCLSTR) Then
-                _excelString = receivedData.Substring(Constants.COMMAND_SETEXCLSTR.Length)
+                _exclusionString = receivedData.Substring(Constants.COMMAND_SETEXCLSTR.Length)
                 Call SendAck(True)
             ElseIf receivedData.StartsWith(Constants.COMMAND_SETCBASENAME) Then
                 _baseName = receivedData.Substring(Constants.COMMAND_SETCBASENAME.Length)
@@ -468,21 +468,21 @@ Public Class FrmDorvaLia
             fullPath = _baseName + subFolder.FolderPath
             shortPath = subFolder.FolderPath
             fExclude = False
-            If Not (If(_excelString, "").Contains(subFolder.Name + ",")) Then
+            If Not (If(_exclusionString, "").Contains(subFolder.Name + ",")) Then
                 fExclude = True
-                If _numInExcelStringArray > 0 Then
-                    For intCount = 0 To (_numInExcelStringArray - 1)
-                        fBadExcludeFolder = _excelStringArray(intCount).Contains(shortPath)
+                If _numInExclusionStringArray > 0 Then
+                    For intCount = 0 To (_numInExclusionStringArray - 1)
+                        fBadExcludeFolder = _exclusionStringArray(intCount).Contains(shortPath)
                         If fBadExcludeFolder = True Then
                             fExclude = False
                         End If
                     Next
                 End If
             Else
-                If (Not _excelStringArray.Contains(shortPath)) Then
-                    ReDim Preserve _excelStringArray(_numInExcelStringArray + 1)
-                    _excelStringArray(_numInExcelStringArray) = shortPath
-                    _numInExcelStringArray = _numInExcelStringArray + 1
+                If (Not _exclusionStringArray.Contains(shortPath)) Then
+                    ReDim Preserve _exclusionStringArray(_numInExclusionStringArray + 1)
+                    _exclusionStringArray(_numInExclusionStringArray) = shortPath
+                    _numInExclusionStringArray = _numInExclusionStringArray + 1
                 End If
             End If
             numFolders = numFolders + 1
