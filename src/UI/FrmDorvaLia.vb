@@ -311,7 +311,7 @@ Public Class FrmDorvaLia
         Try
             objNewItem = _folder.Items.Add(0)
             objNewItem.Sent = True
-            objNewItem.Import(itemName, 3)
+            objNewItem.Import(itemName, rdoSaveAsType.olMSG)
             objNewItem.Save()
             If objNewItem Is Nothing Then
                 success = False
