@@ -115,22 +115,22 @@ Public Class Mailslot
         Dim numBytes As Int32 = 0
         ' Holds 424 bytes by default. A larger message grows it; for example, 600 bytes gives
         ' elements 0 to 599.
-        Dim lstBytes(423) As Byte
+        Dim buffer(423) As Byte
         Dim forceStop As Boolean = False
         NativeMethods.GetMailslotInfo(Me._ReadHandle, 0, numBytes, IntPtr.Zero, IntPtr.Zero)
         If numBytes > 0 Then
-            If numBytes > lstBytes.Length Then
-                ReDim lstBytes(numBytes - 1)
+            If numBytes > buffer.Length Then
+                ReDim buffer(numBytes - 1)
             End If
             ' Pinned so the GC cannot move the array while ReadFile writes into it. It is freed in
             ' Finally.
-            Dim h As GCHandle = GCHandle.Alloc(lstBytes, GCHandleType.Pinned)
-            Dim i As IntPtr = h.AddrOfPinnedObject
+            Dim pinnedBuffer As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
+            Dim bufferAddress As IntPtr = pinnedBuffer.AddrOfPinnedObject
 
-            Dim intBytesRead As New IntPtr(0)
+            Dim bytesRead As New IntPtr(0)
             Try
-                NativeMethods.ReadFile(_ReadHandle, i, numBytes, intBytesRead, 0)
-                If numBytes <> CInt(intBytesRead.ToString()) Then
+                NativeMethods.ReadFile(_ReadHandle, bufferAddress, numBytes, bytesRead, 0)
+                If numBytes <> bytesRead.ToInt32() Then
                     Throw New Exception("Failed to read all bytes from slot: " & SlotName)
                 End If
             Catch ex As Exception
@@ -138,12 +138,12 @@ Public Class Mailslot
                 Application.Exit()
                 Return String.Empty
             Finally
-                h.Free()
+                pinnedBuffer.Free()
             End Try
             ' Copies only numBytes, since the buffer can be larger than the message.
-            Dim l((numBytes - 1)) As Byte
-            Array.Copy(lstBytes, l, numBytes)
-            Dim result As String = System.Text.Encoding.Default.GetString(l)
+            Dim messageBytes((numBytes - 1)) As Byte
+            Array.Copy(buffer, messageBytes, numBytes)
+            Dim result As String = System.Text.Encoding.Default.GetString(messageBytes)
             Return result
         End If
         Return String.Empty
