@@ -28,8 +28,8 @@ Public Class Logger
                 Dim callingLineNumber As Integer = st.GetFrame(1).GetFileLineNumber()
                 ' The path is relative to the current directory, so the log moves if the working
                 ' directory changes.
-                Dim logText As String = Path.Combine(Environment.CurrentDirectory, "DiagDorvaLia64.txt")
-                Using writer As New StreamWriter(logText, True)
+                Dim logFilePath As String = Path.Combine(Environment.CurrentDirectory, "DiagDorvaLia64.txt")
+                Using writer As New StreamWriter(logFilePath, True)
                     writer.WriteLine(String.Format("{0} {1} {2}/{3}", FoxPro.TTOC(DateTime.Now), message, callingFileName, callingLineNumber))
                     writer.Close()
                 End Using
