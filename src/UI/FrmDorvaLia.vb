@@ -522,26 +522,26 @@ Public Class FrmDorvaLia
         mailItem = items.Find(cFilter)
         While Not mailItem Is Nothing
             Me.UpdateActivityTime()
-            Dim MailItemInfo As DataModel.MailItemInfo = DataModel.MailItemInfo.GetMailItemInfo(mailItem)
-            If Not String.IsNullOrEmpty(MailItemInfo.ID) Then
-                Dim command As String = String.Format("SEEK|{0}{1}{0}OLBACKUP{0}", Chr(0), MailItemInfo.ID)
+            Dim itemInfo As DataModel.MailItemInfo = DataModel.MailItemInfo.GetMailItemInfo(mailItem)
+            If Not String.IsNullOrEmpty(itemInfo.ID) Then
+                Dim command As String = String.Format("SEEK|{0}{1}{0}OLBACKUP{0}", Chr(0), itemInfo.ID)
                 Call SendDataMessage(command)
 
-                Dim _responseArray As String() = Nothing
+                Dim responseArray As String() = Nothing
                 Dim response As String = Me.ReadDataResponse()
                 If response Is Nothing Then Exit While
 
-                _responseArray = response.Split("|"c)
+                responseArray = response.Split("|"c)
 
-                Dim _command As String = Nothing
-                If _responseArray.Count > 0 Then
-                    _command = _responseArray(0)
+                Dim responseCommand As String = Nothing
+                If responseArray.Count > 0 Then
+                    responseCommand = responseArray(0)
                 End If
 
-                Dim Message As String = DataModel.MailItemInfo.GetMailItemMessage(MailItemInfo, _folder.FolderPath)
-                If _command.StartsWith(Constants.COMMAND_ACK_FAILURE.Replace("|", String.Empty)) Then
+                Dim Message As String = DataModel.MailItemInfo.GetMailItemMessage(itemInfo, _folder.FolderPath)
+                If responseCommand.StartsWith(Constants.COMMAND_ACK_FAILURE.Replace("|", String.Empty)) Then
                     Dim sdestFile As String
-                    sdestFile = IO.Path.Combine(destFolder, String.Format("{0}.msg", MailItemInfo.ID.Trim()))
+                    sdestFile = IO.Path.Combine(destFolder, String.Format("{0}.msg", itemInfo.ID.Trim()))
                     Dim bExFailed As Boolean = False
                     Try
                         mailItem.SaveAs(sdestFile, Redemption.rdoSaveAsType.olMSG)
@@ -559,15 +559,15 @@ Public Class FrmDorvaLia
                     Call SendDataMessage(command)
                     response = Me.ReadDataResponse()
                     If response Is Nothing Then Exit While
-                    _responseArray = response.Split("|"c)
-                    _command = Nothing
+                    responseArray = response.Split("|"c)
+                    responseCommand = Nothing
 
-                    If _responseArray.Count > 0 Then
-                        _command = _responseArray(0)
+                    If responseArray.Count > 0 Then
+                        responseCommand = responseArray(0)
                     End If
-                    If _command.StartsWith("EXTRACTITEM") Then
+                    If responseCommand.StartsWith("EXTRACTITEM") Then
                         Dim sdestFile As String
-                        sdestFile = IO.Path.Combine(destFolder, String.Format("{0}.msg", MailItemInfo.ID.Trim()))
+                        sdestFile = IO.Path.Combine(destFolder, String.Format("{0}.msg", itemInfo.ID.Trim()))
                         Dim bExFailed As Boolean = False
                         Try
                             mailItem.SaveAs(sdestFile, Redemption.rdoSaveAsType.olMSG)
